@@ -282,3 +282,7 @@ Public Class COptimNewton1
         CalcOptim = MyFx(nNumVars, fX, fParam)
     End Function
 End Class
+
+Public Delegate Function MyFxDelegate(ByVal N As Integer, ByRef X() As Double, _
+                    ByRef fParam() As Double) As Double
+Public Delegate Function SayFxDelegate() As String
