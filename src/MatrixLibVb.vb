@@ -621,7 +621,7 @@ Public Class MatrixLibVb
         'This function swaps two rows in a matrix
         'It does check the validity of the function parameters
         '
-        If Row1 < 0 OrElse Row1 > A.Length - 1 OrElse Row2 < 0 OrElse Row2 > A.Length - 1 Then 'Bounds check
+        If Row1 < 0 OrElse Row1 > A.GetUpperBound(0) OrElse Row2 < 0 OrElse Row2 > A.GetUpperBound(0) Then 'Bounds check
             ReportError("Invalid row values", "MatSwapRows")
         Else
             If Row1 = Row2 Then Exit Sub    'Exit nicely if rows are identical
@@ -908,11 +908,10 @@ Public Class MatrixLibVb
         'This function computes a P norm from a given vector. The norm can be any integer
         '
         Dim fSum As Double = 0.0
-        ' Entries are raised to P without taking absolute values, so only for even P does the sign
-        ' drop out. Example with P = 2: (3, 4) gives (9 + 16)^(1/2) = 5.
+        ' Absolute values are raised to P. Example with P = 2: (3, 4) gives (9 + 16)^(1/2) = 5.
         Dim iIndex As Integer = 0
         While iIndex < AVect.Length
-            fSum += System.Math.Pow(AVect(iIndex), P) : INC(iIndex, 1)
+            fSum += System.Math.Pow(System.Math.Abs(AVect(iIndex)), P) : INC(iIndex, 1)
         End While
         fSum = System.Math.Pow(fSum, (1.0 / P)) 'Get returned value
         Return fSum
@@ -995,7 +994,7 @@ Public Class MatrixLibVb
         '
         Dim fNorm As Double = 0.0 : For iRow As Integer = 0 To A.GetUpperBound(0)
             For iCol As Integer = 0 To A.GetUpperBound(1)
-                fNorm += System.Math.Pow(A(iRow, iCol), P)
+                fNorm += System.Math.Pow(System.Math.Abs(A(iRow, iCol)), P)
             Next
         Next
         ' This is the same P norm taken over all entries as one vector. With P = 2 it is the
@@ -1360,7 +1359,7 @@ Public Class MatrixLibVb
 
         Try
 
-            If A.GetUpperBound(0) = B.GetUpperBound(0) Then
+            If A.GetUpperBound(1) = B.GetUpperBound(0) Then
                 For iRow = 0 To A.GetUpperBound(0)
                     For iCol = 0 To B.GetUpperBound(1)
                         fSum = 0.0
@@ -1513,9 +1512,10 @@ Public Class MatrixLibVb
                 r = v1 * v1 + v2 * v2
             Loop While r > 1
             ' fac = sqrt(-2 ln r / r) maps the disk point to standard normal values v1 * fac and
-            ' v2 * fac; this branch uses v2 * fac. Example: r = 0.25 gives fac = sqrt(2.773 /
-            ' 0.25), about 3.33. The result is then scaled by Sdev and shifted by Mean.
+            ' v2 * fac; this branch returns v2 * fac and keeps v1 * fac for the next call.
+            ' Example: r = 0.25 gives fac = sqrt(2.773 / 0.25), about 3.33. The result is then scaled by Sdev and shifted by Mean.
             fac = System.Math.Sqrt(-2 * System.Math.Log(r) / r)
+            RandNorm_gset = v1 * fac : RandNorm_flag = True
             RandNorm = Mean + Sdev * (v2 * fac)
         End If
 
@@ -1614,7 +1614,7 @@ Public Class MatrixLibVb
         Dim i As Integer   ' Counter
 
         CountM1 = BVect.Length - 1 ' Length-1
-        If CountM1 = AMat.GetUpperBound(1) AndAlso CountM1 = AMat.GetUpperBound(1) Then
+        If CountM1 = AMat.GetUpperBound(0) AndAlso CountM1 = AMat.GetUpperBound(1) Then
             ReDim CVect(CountM1)
             ' MatMultVect resizes CVect itself. Example: x = (1, 1) and M = [[2, 0], [0, 3]] give
             ' M*x = (2, 3) and x-t (M*x) = 5.
@@ -2031,12 +2031,13 @@ Public Class MatrixLibVb
             ReportError("Error", "MatInverse")
             Exit Sub
         End If
+        Dim ALu(,) As Double = Nothing : DuplicateMat(A, ALu) 'A takes the inverse, ALu keeps the LU factors
         For i As Integer = 0 To nNumRows - 1
             For j As Integer = 0 To nNumRows - 1
                 BV(j) = 0.0
             Next
             BV(i) = 1.0
-            MV_LUBackSubst(A, lusign, nNumRows, BV)
+            MV_LUBackSubst(ALu, lusign, nNumRows, BV)
             For j As Integer = 0 To nNumRows - 1
                 A(j, i) = BV(j)
             Next
@@ -2292,7 +2293,7 @@ Public Class MatrixLibVb
                 If flag Then
                     c = 0.0
                     s = 1.0
-                    For i = l - 1 To k
+                    For i = l To k
                         f = s * rv1(i)
                         rv1(i) = c * rv1(i)
                         If System.Math.Abs(f) + anorm = anorm Then Exit For
