@@ -1513,7 +1513,8 @@ Public Class MatrixLibVb
             Loop While r > 1
             ' fac = sqrt(-2 ln r / r) maps the disk point to standard normal values v1 * fac and
             ' v2 * fac; this branch returns v2 * fac and keeps v1 * fac for the next call.
-            ' Example: r = 0.25 gives fac = sqrt(2.773 / 0.25), about 3.33. The result is then scaled by Sdev and shifted by Mean.
+            ' Example: r = 0.25 gives fac = sqrt(2.773 / 0.25), about 3.33. The result is then
+            ' scaled by Sdev and shifted by Mean.
             fac = System.Math.Sqrt(-2 * System.Math.Log(r) / r)
             RandNorm_gset = v1 * fac : RandNorm_flag = True
             RandNorm = Mean + Sdev * (v2 * fac)
@@ -2020,7 +2021,7 @@ Public Class MatrixLibVb
     Public Shared Sub MatInverse(ByRef A(,) As Double, ByVal nNumRows As Integer)
         ' Replaces A with its inverse, A must be invertable (non-singular).
         ' Uses LU matrix inversion
-        Dim BV(nNumRows - 1) As Double : Dim lusign(nNumRows - 1) As Integer
+        Dim lusign(nNumRows - 1) As Integer
         Dim lastError As Integer = GetErrorCount()
         MV_LUDecomp(A, lusign, nNumRows)
 
@@ -2032,16 +2033,7 @@ Public Class MatrixLibVb
             Exit Sub
         End If
         Dim ALu(,) As Double = Nothing : DuplicateMat(A, ALu) 'A takes the inverse, ALu keeps the LU factors
-        For i As Integer = 0 To nNumRows - 1
-            For j As Integer = 0 To nNumRows - 1
-                BV(j) = 0.0
-            Next
-            BV(i) = 1.0
-            MV_LUBackSubst(ALu, lusign, nNumRows, BV)
-            For j As Integer = 0 To nNumRows - 1
-                A(j, i) = BV(j)
-            Next
-        Next
+        MV_LUInverse(ALu, A, lusign, nNumRows)
     End Sub
 
 

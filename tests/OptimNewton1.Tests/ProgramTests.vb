@@ -20,26 +20,27 @@ Public Class ProgramTests
         Return Double.Parse(sTail.Substring(nStart, sTail.IndexOf(vbLf, nStart) - nStart).Trim())
     End Function
 
+    Private Shared Sub AssertFx3Minimum(ByVal sOut As String)
+        Assert.Equal(-1.0, ReadX(sOut, 1), 6)
+        Assert.Equal(1.5, ReadX(sOut, 2), 6)
+        Assert.Contains("Function value = -1.25", sOut)
+        Assert.DoesNotContain("NOTE", sOut)
+    End Sub
+
     <Fact>
     Public Sub DefaultInputFindsMinimumOfFx3()
         Dim sOut = RunProgram("Y" & vbLf & vbLf)
         Assert.Contains("F(X) = X(1) - X(2) + 2 * X(1) ^ 2 + 2 * X(1) * X(2) + X(2) ^ 2", sOut)
         Assert.Contains("Maxumum cycles = 100", sOut)
-        Assert.Equal(-1.0, ReadX(sOut, 1), 6)
-        Assert.Equal(1.5, ReadX(sOut, 2), 6)
-        Assert.Contains("Function value = -1.25", sOut)
+        AssertFx3Minimum(sOut)
         Assert.Contains("Number of iterations = ", sOut)
-        Assert.DoesNotContain("NOTE", sOut)
     End Sub
 
     <Fact>
     Public Sub EnteredInputFindsMinimumAndKeepsDefaultsOnEnter()
         Dim sOut = RunProgram(String.Join(vbLf, {"N", "3", "", "-2", "", "", "", ""}))
         Assert.Contains("X(1)? (0): Tolerance(1)? (1E-05): ", sOut)
-        Assert.Equal(-1.0, ReadX(sOut, 1), 6)
-        Assert.Equal(1.5, ReadX(sOut, 2), 6)
-        Assert.Contains("Function value = -1.25", sOut)
-        Assert.DoesNotContain("NOTE", sOut)
+        AssertFx3Minimum(sOut)
     End Sub
 
     <Fact>
