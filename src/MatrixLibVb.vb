@@ -706,12 +706,12 @@ Public Class MatrixLibVb
                 For i As Integer = 0 To A.GetUpperBound(0) 'Computes sums
                     x = A(i, nCol) : fSum += x : fSumSquare += x * x
                 Next
+                ' Sdev uses the one-pass form sqrt((sum of x^2 - (sum of x)^2 / n) / (n - 1)).
+                ' Example: for the column 2, 4, 6, the sums are 12 and 56, so Mean = 4 and Sdev =
+                ' sqrt((56 - 48) / 2) = 2. With one row the divisor is 0, and Double arithmetic gives
+                ' NaN without an exception, so nothing is logged.
+                Mean = fSum / n : Sdev = System.Math.Sqrt((fSumSquare - fSum * fSum / n) / (n - 1))
             End If
-            ' Sdev uses the one-pass form sqrt((sum of x^2 - (sum of x)^2 / n) / (n - 1)).
-            ' Example: for the column 2, 4, 6, the sums are 12 and 56, so Mean = 4 and Sdev =
-            ' sqrt((56 - 48) / 2) = 2. With one row the divisor is 0, and Double arithmetic gives
-            ' NaN without an exception, so nothing is logged.
-            Mean = fSum / n : Sdev = System.Math.Sqrt((fSumSquare - fSum * fSum / n) / (n - 1))
         Catch e As Exception
             ReportError(e.Message, "MatColStats")
         End Try

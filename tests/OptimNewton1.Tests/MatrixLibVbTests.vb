@@ -180,7 +180,7 @@ Public Class MatrixLibVbTests
         Assert.Equal(BAD, MatrixLibVb.MatRowMinMax(A, 2, fMax)) : Assert.Equal(BAD, fMax)
         Assert.Equal(BAD, MatrixLibVb.MatColMinMax(A, 2, fMax)) : Assert.Equal(BAD, fMax)
         MatrixLibVb.MatColStats(A, 2, n, fMean, fSdev)
-        Assert.Equal(-1, n)
+        Assert.Equal(-1, n) : Assert.Equal(BAD, fMean) : Assert.Equal(BAD, fSdev)
     End Sub
 
     <Fact>
