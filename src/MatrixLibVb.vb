@@ -600,6 +600,8 @@ Public Class MatrixLibVb
         '
         If StartRow < 0 Then StartRow = 0 'Begin work here
         If StartCol < 0 Then StartCol = 0 'Begin work here
+        If StartRow > A.GetUpperBound(0) Then StartRow = A.GetUpperBound(0)
+        If StartCol > A.GetUpperBound(1) Then StartCol = A.GetUpperBound(1)
         ' Column StartCol from StartRow upwards, then rows from the last down to 0, looking only
         ' at columns left of StartCol from right to left.
         For nRow As Integer = StartRow To 0 Step -1 'Locate items
@@ -2266,8 +2268,9 @@ Public Class MatrixLibVb
 
         'Diagonalization of the bidiagonal form
         For k = nNumRows - 1 To 0 Step -1
-            ' At most 30 QR sweeps are spent on each singular value, from the last one upwards.
-            For its = 0 To 29
+            ' At most 29 QR sweeps are spent on each singular value, from the last one upwards; a
+            ' 30th pass logs the failure to converge.
+            For its = 1 To 30
                 flag = True
                 For l = k To 0 Step -1 'Test for splitting
                     nm = l - 1
