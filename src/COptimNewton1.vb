@@ -98,12 +98,12 @@ Public Class COptimNewton1
             hI = 0.01 * (1.0 + Abs(fLastI))
 
             fX(nIdxI) = fLastI + hI
-            Fx_PM = m_MyFx(nNumVars, fX, fParam)
+            Fx_PP = m_MyFx(nNumVars, fX, fParam)
             fX(nIdxI) = fLastI - hI
             Fx_MM = m_MyFx(nNumVars, fX, fParam)
             fX(nIdxI) = fLastI
 
-            FxRet = (Fx_PM - 2 * Fx_0 + Fx_MM) / (hI ^ 2)
+            FxRet = (Fx_PP - 2 * Fx_0 + Fx_MM) / (hI ^ 2)
         Else
             '    Compute the case with nIdxI <> nIdxJ:
             '                    f(X1,..,Xi+hI,..Xj+hJ...) -
@@ -125,7 +125,7 @@ Public Class COptimNewton1
 
             fX(nIdxI) = fLastI - hI
             fX(nIdxJ) = fLastJ - hJ
-            Fx_MP = m_MyFx(nNumVars, fX, fParam)
+            Fx_MM = m_MyFx(nNumVars, fX, fParam)
 
             fX(nIdxI) = fLastI + hI
             fX(nIdxJ) = fLastJ - hJ
@@ -133,16 +133,14 @@ Public Class COptimNewton1
 
             fX(nIdxI) = fLastI - hI
             fX(nIdxJ) = fLastJ + hJ
-            Fx_MM = m_MyFx(nNumVars, fX, fParam)
+            Fx_MP = m_MyFx(nNumVars, fX, fParam)
 
             ' Both entries must be restored, since the caller's fX is the current iterate.
             fX(nIdxI) = fLastI
             fX(nIdxJ) = fLastJ
 
-            ' Fx_MP holds f at (XI-hI, XJ-hJ) and Fx_MM at (XI-hI, XJ+hJ), so this is f(++) -
-            ' f(-+) - f(+-) + f(--) as in the formula above; the names do not follow the signs, so
-            ' keep this pairing when editing.
-            FxRet = (Fx_PP - Fx_MM - Fx_PM + Fx_MP) / (4.0 * hI * hJ)
+            ' f(++) - f(-+) - f(+-) + f(--) as in the formula above.
+            FxRet = (Fx_PP - Fx_MP - Fx_PM + Fx_MM) / (4.0 * hI * hJ)
         End If
         SecondDeriv = FxRet
     End Function
