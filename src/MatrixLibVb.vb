@@ -302,7 +302,7 @@ Public Class MatrixLibVb
     End Sub
 
     ' //////////////
-    '  MATLOOKTEST
+    '  MATCOMPARE/MATCOPY
     ' //////////////
     Public Shared Function isFullOfEqualTo(ByVal A(,) As Double, ByVal fValue As Double) As Boolean   'Checks if the whole matrix equals to fValue
         ' A matrix with no rows or columns makes this check and the four below return True,
@@ -490,7 +490,7 @@ Public Class MatrixLibVb
     End Sub
 
     ' //////////////
-    'MATMVFINDTEST
+    ' MATFIND
     ' //////////////
     Public Shared Function VectorFindVal(ByVal AVect As Double(), ByVal SearchVal As Double, ByVal MinDiff As Double, ByVal nFirst As Integer) As Integer
         'Returns the index of the first item in a vector which is almost equal to SearchVal
@@ -617,7 +617,7 @@ Public Class MatrixLibVb
     End Function
 
     ' //////////
-    ' MVSWAPTEST
+    ' MATSWAP
     ' //////////
     Public Shared Sub MatSwapRows(ByRef A(,) As Double, ByVal Row1 As Integer, ByVal Row2 As Integer)
         'This function swaps two rows in a matrix
@@ -878,7 +878,7 @@ Public Class MatrixLibVb
     End Function
 
     ' ///////////////
-    '  MATVECTorICONVERT
+    '  MATVECTCONVERT
     ' ///////////////
     Public Shared Sub VectToColumnMat(ByRef AVect As Double(), ByRef A As Double(,))
         'Converts a Vector to a column Mat
@@ -1023,7 +1023,7 @@ Public Class MatrixLibVb
     End Sub
 
     ' ////////////////////////////////////////////
-    ' MatAddMatADD
+    ' MATADD/MATSUB
     ' ////////////////////////////////////////////
     Public Shared Sub MatAddMat(ByRef A(,) As Double, ByRef B(,) As Double, ByRef C(,) As Double)
         'Adds two matices, A and B and return the result in C
@@ -1661,7 +1661,7 @@ Public Class MatrixLibVb
     End Sub
 
     ' //////////////////
-    ' MATMATSVDTEST
+    ' LU/SVD/QR DECOMPOSITIONS
     ' //////////////////
     Private Shared Function Pythag(ByVal A As Double, ByVal B As Double) As Double
         ' Computes sqrt(A^2 + B^2) without destructive underflow or overflow
