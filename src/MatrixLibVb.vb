@@ -1702,10 +1702,10 @@ Public Class MatrixLibVb
         Dim lAIJ, lTemp, lBigTemp As Double
         ' Temporary storage
         Try
-            ' TVect0(i) holds 1 / (largest magnitude in row i), so pivots are compared relative to
+            ' RowScale(i) holds 1 / (largest magnitude in row i), so pivots are compared relative to
             ' their own row. Example: for rows (3, 100) and (2, 1), column 0 scales to 0.03 and 1,
             ' so row 1 becomes the pivot even though 3 > 2.
-            Dim TVect0(nNumRows - 1) As Double   'Implicit scaling of each row
+            Dim RowScale(nNumRows - 1) As Double   'Implicit scaling of each row
             ' Factor flips sign at each row interchange. Factor times the product of the resulting
             ' diagonal is the determinant of the original A.
             Factor = 1.0       'No row interchanges yet
@@ -1723,7 +1723,7 @@ Public Class MatrixLibVb
                     ReportError("Singular matrix", "LuDecomp")
                     Exit Sub
                 End If
-                TVect0(i) = 1.0 / lBigTemp
+                RowScale(i) = 1.0 / lBigTemp
             Next
             ' Doolittle Method, column-wise
             For j = 0 To nNumRows - 1
@@ -1744,7 +1744,7 @@ Public Class MatrixLibVb
                         lAIJ -= A(i, k) * A(k, j)
                     Next
                     A(i, j) = lAIJ
-                    lcCheck = TVect0(i) * System.Math.Abs(lAIJ)
+                    lcCheck = RowScale(i) * System.Math.Abs(lAIJ)
                     ' Because the test is >= and lBigTemp starts at 0, imax is always set in this
                     ' loop, even for an all-zero column, so no row index from the previous column
                     ' is reused. On ties the later row wins.
@@ -1760,7 +1760,7 @@ Public Class MatrixLibVb
                     Factor = -Factor
                     ' Only imax needs the moved scale factor. Row j is not a pivot candidate
                     ' again, so its own entry is never read after this column.
-                    TVect0(imax) = TVect0(j)
+                    RowScale(imax) = RowScale(j)
                 End If
                 ' pivotIndex(j) records the row exchanged with row j at step j, even when that row
                 ' is j itself. A zero pivot becomes 1.0E-20 so the division below stays finite,
@@ -2454,7 +2454,7 @@ Public Class MatrixLibVb
         '
         Dim counter_i, counter_j, counter_k As Integer
 
-        Dim nScale, nShiftIndice, nSum As Double
+        Dim nScale, nShift, nSum As Double
 
         ' Householder QR over columns 0 to n - 2. Q is kept implicitly as the vectors left in A on
         ' and below the diagonal, one per column, with CVect(i) as their normalising constants.
@@ -2481,10 +2481,10 @@ Public Class MatrixLibVb
                 ' Worked example for the column (3, 4): nScale = 4, the scaled column is (0.75,
                 ' 1), nSum = 1.5625 and the shift is 1.25. A(i, i) becomes 2, CVect(i) = 2.5, and
                 ' Dvect(i) = -5 is the R diagonal, whose magnitude is the column norm 5.
-                nShiftIndice = Sign(System.Math.Sqrt(nSum), A(counter_i, counter_i))
-                A(counter_i, counter_i) += nShiftIndice
-                CVect(counter_i) = nShiftIndice * A(counter_i, counter_i)
-                Dvect(counter_i) = -nScale * nShiftIndice
+                nShift = Sign(System.Math.Sqrt(nSum), A(counter_i, counter_i))
+                A(counter_i, counter_i) += nShift
+                CVect(counter_i) = nShift * A(counter_i, counter_i)
+                Dvect(counter_i) = -nScale * nShift
 
                 For counter_j = counter_i + 1 To nNumRows - 1
                     nSum = 0.0
@@ -2773,9 +2773,9 @@ Public Class MatrixLibVb
         ' nNumIndependentVars + 1 columns, because LuDecomp reads that many rows and columns of
         ' X-t X. Y needs one entry per row of X.
         Dim MatLen As Integer = nNumIndependentVars + 1
-        Dim IndxX0(MatLen - 1) As Integer
+        Dim pivotIndex(MatLen - 1) As Integer
         ReDim B(MatLen - 1)
-        Dim FactorX0 As Double = 1.0
+        Dim FactorRow As Double = 1.0
         Dim errCount As Integer = GetErrorCount()
 
         ' First, prepare LHS matrix.  Compute X-t as TransMat, and then
@@ -2794,11 +2794,11 @@ Public Class MatrixLibVb
         If GetErrorCount() > errCount Then Exit Sub
 
         ' Now, solve LHSmat b = RHSvect using LU  
-        LuDecomp(LHSmat, MatLen, IndxX0, FactorX0)
+        LuDecomp(LHSmat, MatLen, pivotIndex, FactorRow)
         ' On success B holds the coefficients in X's column order. When column 0 of X is all ones,
         ' B(0) is the constant term.
         If GetErrorCount() > errCount Then Exit Sub
-        LuBackSubst(LHSmat, MatLen, IndxX0, B)       ' Result returned in B
+        LuBackSubst(LHSmat, MatLen, pivotIndex, B)       ' Result returned in B
     End Sub
 
     Public Shared Sub SolveMultiRegLu_Ex(ByRef X(,) As Double, ByRef Y() As Double, ByVal nNumIndependentVars As Integer, ByRef B() As Double)
@@ -2825,9 +2825,9 @@ Public Class MatrixLibVb
         ReDim RHSvect(1)
         ReDim LHSmat(1, 1)
         ReDim LHSorig(1, 1)
-        Dim IndxX0(MatLen) As Integer
+        Dim pivotIndex(MatLen) As Integer
         RHSvect(0) = 0.0
-        Dim FactorX0 As Double = 1.0
+        Dim FactorRow As Double = 1.0
         Dim errCount As Integer = GetErrorCount()
 
         ' First, prepare LHS matrix.  Compute X-t as TransMat, and then
@@ -2850,9 +2850,9 @@ Public Class MatrixLibVb
         If GetErrorCount() > errCount Then Exit Sub
 
         ' Now, solve LHSmat b = RHSvect using LU  
-        LuDecomp(LHSmat, MatLen, IndxX0, FactorX0)
+        LuDecomp(LHSmat, MatLen, pivotIndex, FactorRow)
         If GetErrorCount() > errCount Then Exit Sub
-        LuImprove(LHSorig, LHSmat, IndxX0, RHSvect, B, MatLen)
+        LuImprove(LHSorig, LHSmat, pivotIndex, RHSvect, B, MatLen)
     End Sub
 
     Public Shared Sub SolvePolyRegLu(ByRef X() As Double, ByRef Y() As Double, ByVal nOrder As Integer, ByRef B() As Double)
@@ -2872,27 +2872,27 @@ Public Class MatrixLibVb
         Dim DesignMat(,) As Double = {{1.0, 2.0}, {3.0, 4.0}}
         Dim LHSmat(,) As Double = {{1.0, 2.0}, {3.0, 4.0}}
         Dim Matlen As Integer = nOrder + 1
-        Dim IndxX0() As Integer
-        Dim Factor0 As Double
-        Dim CyRow, CountTwo As Integer
+        Dim pivotIndex() As Integer
+        Dim FactorRow As Double
+        Dim iRow, iPower As Integer
         Dim errCount As Integer = GetErrorCount()
-        Factor0 = 1.0
+        FactorRow = 1.0
         ' Row j of the design matrix is (1, x_j, x_j^2, ..., x_j^nOrder). Example: nOrder = 2 and
         ' x = 3 give (1, 3, 9). Fewer distinct x values than nOrder + 1 make X-t X singular.
         ReDim DesignMat(X.GetUpperBound(0), Matlen - 1)
-        ReDim IndxX0(Matlen - 1)
+        ReDim pivotIndex(Matlen - 1)
 
         'Build the matrix of the powers of X
-        For CyRow = 0 To X.Length - 1
-            For CountTwo = 0 To Matlen - 1
-                If CountTwo = 0 Then
-                    DesignMat(CyRow, CountTwo) = 1.0
-                ElseIf CountTwo = 1 Then
-                    DesignMat(CyRow, CountTwo) = X(CyRow)
+        For iRow = 0 To X.Length - 1
+            For iPower = 0 To Matlen - 1
+                If iPower = 0 Then
+                    DesignMat(iRow, iPower) = 1.0
+                ElseIf iPower = 1 Then
+                    DesignMat(iRow, iPower) = X(iRow)
                 Else
                     ' Math.Pow with a whole-number exponent keeps the sign of a negative base, so
                     ' (-2)^3 = -8.
-                    DesignMat(CyRow, CountTwo) = System.Math.Pow(X(CyRow), CDbl(CountTwo))
+                    DesignMat(iRow, iPower) = System.Math.Pow(X(iRow), CDbl(iPower))
                 End If
             Next
         Next
@@ -2904,9 +2904,9 @@ Public Class MatrixLibVb
         If GetErrorCount() > errCount Then Exit Sub
 
         ' Now, solve LHSmat b = RHSvect using LU.
-        LuDecomp(LHSmat, Matlen, IndxX0, Factor0)
+        LuDecomp(LHSmat, Matlen, pivotIndex, FactorRow)
         If GetErrorCount() > errCount Then Exit Sub
-        LuBackSubst(LHSmat, Matlen, IndxX0, B)
+        LuBackSubst(LHSmat, Matlen, pivotIndex, B)
 
     End Sub
 
@@ -2933,13 +2933,13 @@ Public Class MatrixLibVb
         Dim nMatlen As Integer = nOrder + 1
         ReDim BOrig(1)
         BOrig(1) = 0.0
-        Dim IndxX0() As Integer
-        Dim FactX0 As Double
+        Dim pivotIndex() As Integer
+        Dim FactorRow As Double
         Dim counter_i, counter_j As Integer
         Dim errCount As Integer = GetErrorCount()
-        FactX0 = 1.0
+        FactorRow = 1.0
         ReDim DesignMat(X.GetUpperBound(0), nMatlen - 1)
-        ReDim IndxX0(nMatlen - 1)
+        ReDim pivotIndex(nMatlen - 1)
 
         'Build the matrix of the powers of X
         For counter_i = 0 To X.Length - 1
@@ -2967,9 +2967,9 @@ Public Class MatrixLibVb
         If GetErrorCount() > errCount Then Exit Sub
 
         'Now, solve LHSmat b = RHSvect using LU.
-        LuDecomp(LHSmat, nMatlen, IndxX0, FactX0)
+        LuDecomp(LHSmat, nMatlen, pivotIndex, FactorRow)
         If GetErrorCount() > errCount Then Exit Sub
-        LuImprove(LHSorig, LHSmat, IndxX0, BOrig, B, nMatlen)
+        LuImprove(LHSorig, LHSmat, pivotIndex, BOrig, B, nMatlen)
     End Sub
 
 
@@ -3033,16 +3033,16 @@ Public Class MatrixLibVb
         Dim SVD_Mat(,) As Double
         Dim SVD_Vect() As Double
         Dim errCount As Integer
-        Dim Lx0 As Integer = nOrder + 1
-        ReDim SVD_Vect(Lx0 - 1)
+        Dim nMatLen As Integer = nOrder + 1
+        ReDim SVD_Vect(nMatLen - 1)
         ' Same sizing as in SolveMultiRegSvd: one spare row in SVD_Mat.
-        ReDim SVD_Mat(Lx0, Lx0 - 1)
+        ReDim SVD_Mat(nMatLen, nMatLen - 1)
         errCount = GetErrorCount()
 
         'Build the matrix of the powers of X
-        ReDim DesignMat(X.GetUpperBound(0), Lx0 - 1)
+        ReDim DesignMat(X.GetUpperBound(0), nMatLen - 1)
         For i As Integer = 0 To X.Length - 1
-            For j As Integer = 0 To Lx0 - 1
+            For j As Integer = 0 To nMatLen - 1
                 If (j = 0) Then
                     DesignMat(i, j) = 1.0
                 ElseIf (j = 1) Then
@@ -3062,12 +3062,12 @@ Public Class MatrixLibVb
 
 		' Now, perform SvdDecomp on LHSmat.
         'This is done in place so the data are actually overwritten
-        SvdDecomp(LHSmat, Lx0, Lx0, SVD_Vect, SVD_Mat)
+        SvdDecomp(LHSmat, nMatLen, nMatLen, SVD_Vect, SVD_Mat)
         ' LHSmat now holds U. B still holds X-t Y, and the coefficients go to Coeff.
         If GetErrorCount() > errCount Then Exit Sub
 
 		' Now, solve LHSmat b = RHSvect using SVD.
-		SvdBackSubst(LHSmat, SVD_Vect, SVD_Mat, B, Coeff, Lx0, Lx0)
+		SvdBackSubst(LHSmat, SVD_Vect, SVD_Mat, B, Coeff, nMatLen, nMatLen)
 
     End Sub
 
@@ -3079,7 +3079,7 @@ Public Class MatrixLibVb
         ' Y are the dependent variables.
         ' Coeff is the solution vector
 
-        Dim TMP_ARR(,) As Double = {{1.0, 2.0}, {3.0, 4.0}}
+        Dim TransMat(,) As Double = {{1.0, 2.0}, {3.0, 4.0}}
         Dim MatResult(,) As Double = {{1.0, 2.0}, {3.0, 4.0}}
         Dim CVectVar(), DVectVar() As Double
         Dim bIsSingular As Boolean
@@ -3089,16 +3089,16 @@ Public Class MatrixLibVb
         ReDim CVectVar(CoeffCount - 1)
         ReDim DVectVar(CoeffCount - 1)
 
-        ' First, prepare LHS matrix.  Compute X-t as TMP_ARR, and then
+        ' First, prepare LHS matrix.  Compute X-t as TransMat, and then
         ' X-t X as MatResult
-        MatTrans(X, TMP_ARR) ' X-t = TMP_ARR
+        MatTrans(X, TransMat) ' X-t = TransMat
         If GetErrorCount() > errCount Then Exit Sub
-        MatMultMat(TMP_ARR, X, MatResult) ' X-t X = MatResult
+        MatMultMat(TransMat, X, MatResult) ' X-t X = MatResult
         If GetErrorCount() > errCount Then Exit Sub
 
         ' Now, prepare RHS vector.  Compute 
         ' X-t Y = Coeff vector
-        MatMultVect(TMP_ARR, Y, Coeff)
+        MatMultVect(TransMat, Y, Coeff)
         If GetErrorCount() > errCount Then Exit Sub
 
         ' Perform QR decomposition 
@@ -3115,8 +3115,8 @@ Public Class MatrixLibVb
         ' dependent values Y.  Coeff holds all the polynomial coefficients, and
         ' nOrder holds the order of the polynomial.
 
-        Dim TMP_ARR_B(,) As Double = {{1.0, 2.0}, {3.0, 4.0}}
-        Dim TMP_ARR(,) As Double
+        Dim TransMat(,) As Double = {{1.0, 2.0}, {3.0, 4.0}}
+        Dim DesignMat(,) As Double
         Dim MatResult(,) As Double = {{1.0, 2.0}, {3.0, 4.0}}
         Dim CVectVar(), DVectVar() As Double
         Dim bIsSingular As Boolean
@@ -3128,29 +3128,29 @@ Public Class MatrixLibVb
         ReDim DVectVar(CoeffCount - 1)
 
         'Build the matrix of the powers of X
-        ReDim TMP_ARR(X.GetUpperBound(0), CoeffCount - 1)
+        ReDim DesignMat(X.GetUpperBound(0), CoeffCount - 1)
         For counter_i = 0 To X.Length - 1
             For counter_j = 0 To CoeffCount - 1
                 If (counter_j = 0) Then ' Set to 1.0 for constant terms
-                    TMP_ARR(counter_i, counter_j) = 1.0
+                    DesignMat(counter_i, counter_j) = 1.0
                 ElseIf (counter_j = 1) Then ' linear terms are x values
-                    TMP_ARR(counter_i, counter_j) = X(counter_i)
+                    DesignMat(counter_i, counter_j) = X(counter_i)
                 Else
                     ' Computing X^j.  We could look up 
                     ' values in a table of small values for speed
-                    TMP_ARR(counter_i, counter_j) = System.Math.Pow(X(counter_i), CDbl(counter_j))
+                    DesignMat(counter_i, counter_j) = System.Math.Pow(X(counter_i), CDbl(counter_j))
 
                 End If
             Next
         Next
 
-        MatTrans(TMP_ARR, TMP_ARR_B) ' X-t = TMP_ARR_B
+        MatTrans(DesignMat, TransMat) ' X-t = TransMat
         If GetErrorCount() > errCount Then Exit Sub
-        MatMultMat(TMP_ARR_B, TMP_ARR, MatResult) ' X-t X = MatResult
+        MatMultMat(TransMat, DesignMat, MatResult) ' X-t X = MatResult
         If GetErrorCount() > errCount Then Exit Sub
         ' As in SolveMultiRegQr, Coeff holds X-t Y until QrSolve runs. A singular X-t X leaves it
         ' that way without a log entry.
-        MatMultVect(TMP_ARR_B, Y, Coeff) ' X-t Y = Coeff
+        MatMultVect(TransMat, Y, Coeff) ' X-t Y = Coeff
         If GetErrorCount() > errCount Then Exit Sub
 
         ' Perform QR decomp
