@@ -185,7 +185,7 @@ Public Class MatrixLibVb
 	''' </summary>
 	Private Shared Function Sign(ByVal A As Double, ByVal B As Double) As Double
         'Multiplies the magnitude of the first argument by the sign of the second argument
-        Return CDbl(IIf((B >= 0), Math.Abs(A), -Math.Abs(A)))
+        Return If(B >= 0, Math.Abs(A), -Math.Abs(A))
     End Function
 
 
@@ -1453,7 +1453,7 @@ Public Class MatrixLibVb
         For IRow = 0 To A.GetUpperBound(0)
             Dim ICol As Integer
             For ICol = 0 To A.GetUpperBound(1)
-                A(IRow, ICol) = CInt(IIf((IRow = ICol), 1.0, 0.0))
+                A(IRow, ICol) = If(IRow = ICol, 1.0, 0.0)
             Next
         Next
     End Sub
@@ -2588,7 +2588,7 @@ Public Class MatrixLibVb
         Dim counter_i, counter_k As Integer : Dim nFirstNotUsed As Integer
         'Here we guess the dimension of A as the same size as U
         '
-        nFirstNotUsed = U.Length - 1 + 1
+        nFirstNotUsed = U.Length
 
         'Find the last non-zero element of U
         For counter_i = nFirstNotUsed - 1 To 0 Step -1
@@ -2892,7 +2892,7 @@ Public Class MatrixLibVb
                 Else
                     ' Math.Pow with a whole-number exponent keeps the sign of a negative base, so
                     ' (-2)^3 = -8.
-                    DesignMat(iRow, iPower) = System.Math.Pow(X(iRow), CDbl(iPower))
+                    DesignMat(iRow, iPower) = System.Math.Pow(X(iRow), iPower)
                 End If
             Next
         Next
@@ -2950,7 +2950,7 @@ Public Class MatrixLibVb
                     DesignMat(counter_i, counter_j) = X(counter_i)
                 Else
                     'Computing X^j, a table lookup might be faster for small values
-                    DesignMat(counter_i, counter_j) = System.Math.Pow(X(counter_i), CDbl(counter_j))
+                    DesignMat(counter_i, counter_j) = System.Math.Pow(X(counter_i), counter_j)
                 End If
             Next
         Next
@@ -3049,7 +3049,7 @@ Public Class MatrixLibVb
                     DesignMat(i, j) = X(i)
                 Else
                     'Computing X^j, a table lookup might be faster for small values
-                    DesignMat(i, j) = System.Math.Pow(X(i), CDbl(j))
+                    DesignMat(i, j) = System.Math.Pow(X(i), j)
                 End If
             Next
         Next
@@ -3138,7 +3138,7 @@ Public Class MatrixLibVb
                 Else
                     ' Computing X^j.  We could look up 
                     ' values in a table of small values for speed
-                    DesignMat(counter_i, counter_j) = System.Math.Pow(X(counter_i), CDbl(counter_j))
+                    DesignMat(counter_i, counter_j) = System.Math.Pow(X(counter_i), counter_j)
 
                 End If
             Next
